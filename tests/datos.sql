@@ -1,0 +1,23 @@
+CREATE TABLE Clientes (IDClientes INT PRIMARY KEY, Nombre VARCHAR(50), Alta DATETIME NULL, Saldo DECIMAL(10,2) NULL)
+GO
+INSERT INTO Clientes (IDClientes, Nombre, Alta, Saldo) VALUES (1, 'Ana', '2026-01-02 03:04:05', 10.50), (2, 'Luis', NULL, NULL)
+GO
+CREATE PROCEDURE spClientes AS SELECT IDClientes, Nombre, Alta, Saldo FROM Clientes ORDER BY IDClientes
+GO
+CREATE PROCEDURE spCliente @ID INT, @Nombre VARCHAR(50) OUTPUT AS
+BEGIN
+    SET @Nombre = (SELECT Nombre FROM Clientes WHERE IDClientes = @ID);
+    SELECT IDClientes, Nombre FROM Clientes WHERE IDClientes = @ID
+END
+GO
+CREATE PROCEDURE spTotal @Total INT OUTPUT AS SET @Total = (SELECT COUNT(*) FROM Clientes)
+GO
+CREATE PROCEDURE spRenombrar @ID INT, @Nombre VARCHAR(50) AS UPDATE Clientes SET Nombre = @Nombre WHERE IDClientes = @ID
+GO
+CREATE PROCEDURE spAvisar AS
+BEGIN
+    PRINT 'Linea uno';
+    PRINT 'TRAZA interna';
+    RAISERROR('Fallo del proceso', 16, 1)
+END
+GO
