@@ -73,4 +73,34 @@ Public Class DatosTests
         Assert.Contains("noexiste", ex.Message.ToLower())
     End Sub
 
+    Private Shared Function TablaMasiva() As DataTable
+        Dim tabla As New DataTable("Masiva")
+        tabla.Columns.Add("ID", GetType(Integer))
+        tabla.Columns.Add("Nombre", GetType(String))
+        tabla.Columns.Add("Fecha", GetType(Date))
+        tabla.Rows.Add(1, "uno", New Date(2026, 3, 4, 5, 6, 7))
+        tabla.Rows.Add(2, "dos", DBNull.Value)
+        tabla.Rows.Add(3, "tres", New Date(2026, 12, 31))
+        Return tabla
+    End Function
+
+    <Fact>
+    Public Sub InsercionMasivaDeUnaTabla()
+        Datos.InsercionPreparada(TablaMasiva())
+        Dim leida = Datos.TraerDataTableAdHoc("SELECT ID, Nombre, Fecha FROM Masiva ORDER BY ID")
+        Datos.EjecutarAdHoc("DELETE FROM Masiva")
+        Assert.Equal(3, leida.Rows.Count)
+        Assert.Equal({1, "uno", New Date(2026, 3, 4, 5, 6, 7)}, leida.Rows(0).ItemArray)
+        Assert.True(IsDBNull(leida.Rows(1)("Fecha")))
+        Assert.Equal("tres", leida.Rows(2)("Nombre"))
+    End Sub
+
+    <Fact>
+    Public Sub InsercionMasivaEnUnaTransaccionAbortada()
+        Datos.IniciarTransaccion()
+        Datos.InsercionPreparada(TablaMasiva())
+        Datos.AbortarTransaccion()
+        Assert.Equal(0L, Datos.TraerValorAdHoc("SELECT COUNT(*) FROM Masiva"))
+    End Sub
+
 End Class

@@ -21,3 +21,5 @@ BEGIN
     RAISERROR('Fallo del proceso', 16, 1)
 END
 GO
+CREATE TABLE Masiva (ID INT, Nombre VARCHAR(50), Fecha DATETIME NULL)
+GO

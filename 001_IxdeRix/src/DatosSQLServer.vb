@@ -132,6 +132,19 @@ Public Class DatosSQLServer
 		End Function
 
 		Public Overrides Sub InsercionPreparada(ByVal Tabla As DataTable)
+				Try
+						If EnTransaccion = False Then Conexion.Open()
+						' On the shared connection, inside the open transaction when there is one.
+						Using Copia As New Data.SqlClient.SqlBulkCopy(CType(Conexion, Data.SqlClient.SqlConnection), Data.SqlClient.SqlBulkCopyOptions.Default, CType(mTransaccion, Data.SqlClient.SqlTransaction))
+								Copia.DestinationTableName = Tabla.TableName
+								Copia.WriteToServer(Tabla)
+						End Using
+						If EnTransaccion = False Then Conexion.Close()
+				Catch ex As Exception
+						Throw
+				Finally
+						If EnTransaccion = False AndAlso Not Conexion.State = ConnectionState.Closed Then Conexion.Close()
+				End Try
 		End Sub
 
 		Private Sub Connection_InfoMessage(sender As Object, e As System.Data.SqlClient.SqlInfoMessageEventArgs)
