@@ -23,3 +23,14 @@ END
 GO
 CREATE TABLE Masiva (ID INT, Nombre VARCHAR(50), Fecha DATETIME NULL)
 GO
+CREATE TABLE Ejecuciones (IDTareas INT)
+GO
+CREATE PROCEDURE spTareaNueva @IDTareas INT, @Procedimiento VARCHAR(255), @Frecuencia INT, @Estado INT AS
+INSERT INTO Tareas (IDTareas, Procedimiento, Frecuencia, Estado) VALUES (@IDTareas, @Procedimiento, @Frecuencia, @Estado)
+GO
+CREATE PROCEDURE spTareaPlanificada AS INSERT INTO Ejecuciones (IDTareas) VALUES (2)
+GO
+CREATE PROCEDURE spTareaNoPlanificada AS INSERT INTO Ejecuciones (IDTareas) VALUES (4)
+GO
+CREATE PROCEDURE spTareaFallida AS RAISERROR('Tarea fallida', 16, 1)
+GO
