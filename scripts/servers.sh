@@ -12,7 +12,7 @@ stop() {
   done
 }
 stop
-[ "$1" = stop ] && exit 0
+[ "${1:-}" = start ] || exit 0
 shift
 rm -rf "$dir" && mkdir -p "$dir"
 mariadb-install-db --user=root --datadir="$dir/data" --auth-root-authentication-method=normal --lower-case-table-names=1 >"$dir/install.log" 2>&1
