@@ -58,8 +58,8 @@ Public Class Columna
                 w.Write(CByte(17)) : w.Write(CByte(If(d < 0, 0, 1)))
                 w.Write(partes(0)) : w.Write(partes(1)) : w.Write(partes(2)) : w.Write(0)
             Case Else
-                Dim b = If(TypeOf v Is Byte(), CType(v, Byte()), Encoding.Unicode.GetBytes(v.ToString()))
-                If Tipo = &HE7 AndAlso TypeOf v Is Byte() Then b = Encoding.Unicode.GetBytes(Encoding.UTF8.GetString(b))
+                ' NVARCHAR values that MariaDB gives as bytes are UTF-8 text.
+                Dim b = If(Tipo = &HA5, CType(v, Byte()), Encoding.Unicode.GetBytes(If(TypeOf v Is Byte(), Encoding.UTF8.GetString(CType(v, Byte())), v.ToString())))
                 w.Write(CUShort(Math.Min(b.Length, 8000))) : w.Write(b, 0, Math.Min(b.Length, 8000))
         End Select
     End Sub

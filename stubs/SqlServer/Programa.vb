@@ -67,7 +67,7 @@ Module Programa
                     End Select
                 Catch ex As Exception
                     sesion.Mensaje(50000, 16, ex.Message)
-                    sesion.Done(2, 0, 0)
+                    sesion.Terminar(0, 0, &HFD)
                 End Try
                 Enviar(red, sesion.Respuesta())
             Loop

@@ -49,8 +49,7 @@ Public Class Sesion
         Else
             Cuerpo(texto, &HFD)
         End If
-        Done(If(Fallo, 2, 0), 0, 0)
-        Fallo = False
+        Terminar(0, 0, &HFD)
     End Sub
 
     Private Sub Cuerpo(texto As String, tokenDone As Byte)
@@ -174,8 +173,7 @@ Public Class Sesion
         Else
             Mensaje(2812, 16, "Could not find stored procedure '" & nombre & "'.")
         End If
-        Done(If(Fallo, 2, 0), 0, 0, &HFE)
-        Fallo = False
+        Terminar(0, 0, &HFE)
     End Sub
 
     ' The rows that SqlCommandBuilder.DeriveParameters reads, @RETURN_VALUE first; none for an unknown procedure.
@@ -269,8 +267,7 @@ Public Class Sesion
         Catch ex As MySqlException
             Mensaje(ex.Number, 16, ex.Message)
         End Try
-        Done(If(Fallo, 2, &H10), 0, filas)
-        Fallo = False
+        Terminar(&H10, filas, &HFD)
     End Sub
 
     ' ERROR token above class 10, INFO token otherwise.
@@ -281,6 +278,12 @@ Public Class Sesion
                                                      W.Write(numero) : W.Write(CByte(1)) : W.Write(clase) : W.Write(CUShort(texto.Length)) : W.Write(Encoding.Unicode.GetBytes(texto))
                                                      BVarchar("") : BVarchar("") : W.Write(0)
                                                  End Sub)
+    End Sub
+
+    ' The request's last DONE: with the error status when a message above class 10 was sent, which is then forgotten.
+    Public Sub Terminar(estado As Integer, cuenta As Long, token As Byte)
+        Done(If(Fallo, 2, estado), 0, cuenta, token)
+        Fallo = False
     End Sub
 
     Public Sub Done(estado As Integer, orden As Integer, cuenta As Long, Optional token As Byte = &HFD)
