@@ -39,6 +39,11 @@ Public Class DatosTests
     Public Sub EjecutarDevuelveLasFilasAfectadas()
         Assert.Equal(1, Datos.Ejecutar("spRenombrar", 2, "Luis"))
         Assert.Equal(2, Datos.EjecutarAdHoc("UPDATE Clientes SET Nombre = Nombre"))
+        Dim argumentos As Object() = {1, Nothing}
+        Datos.Ejecutar("spCliente", argumentos)
+        Assert.Equal("Ana", argumentos(1))
+        ' An output parameter with no argument to take its value is left out.
+        Datos.Ejecutar("spCliente", 1)
     End Sub
 
     <Fact>

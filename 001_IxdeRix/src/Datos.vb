@@ -170,11 +170,14 @@ Public MustInherit Class Datos
 						' that the caller never sees.
 						For intparam As Integer = 0 To cmd.SelectCommand.Parameters.Count - 1
 								param = cmd.SelectCommand.Parameters(intparam)
-								' Parameter intparam maps back to Argumentos(intparam -
-								' 1), because parameter 0 is the return value and has
-								' ReturnValue direction, so it never matches.
-								If (param.Direction = ParameterDirection.Output Or param.Direction = ParameterDirection.InputOutput) AndAlso Argumentos.Length >= intparam Then
-										Argumentos.SetValue(param.Value, intparam - 1)
+								' Parameter intparam maps back to the argument that
+								' CargarParametros put in it: Argumentos(intparam) on
+								' MySqlCommand, else Argumentos(intparam - 1), because
+								' parameter 0 is the return value and has ReturnValue
+								' direction, so it never matches.
+								Dim intArgumento As Integer = If(cmd.SelectCommand.GetType.Name = "MySqlCommand", intparam, intparam - 1)
+								If (param.Direction = ParameterDirection.Output Or param.Direction = ParameterDirection.InputOutput) AndAlso Argumentos.Length > intArgumento Then
+										Argumentos.SetValue(param.Value, intArgumento)
 								End If
 								param = Nothing
 						Next
@@ -543,9 +546,12 @@ Public MustInherit Class Datos
 						Dim objPar As Object
 						For i As Integer = 0 To cmd.Parameters.Count - 1
 								objPar = cmd.Parameters(i)
-								' Parameter i is written to Argumentos(i - 1) because
-								' parameter 0 is the return value.
-								If objPar.Direction = ParameterDirection.Output Or objPar.Direction = ParameterDirection.InputOutput Then Argumentos.SetValue(objPar.Value, i - 1)
+								' Parameter i is written back to the argument that
+								' CargarParametros put in it, when the caller passed one:
+								' Argumentos(i) on MySqlCommand, else Argumentos(i - 1)
+								' because parameter 0 is the return value.
+								Dim intArgumento As Integer = If(cmd.GetType.Name = "MySqlCommand", i, i - 1)
+								If (objPar.Direction = ParameterDirection.Output Or objPar.Direction = ParameterDirection.InputOutput) AndAlso Argumentos.Length > intArgumento Then Argumentos.SetValue(objPar.Value, intArgumento)
 								objPar = Nothing
 						Next
 						Return nReturn
@@ -567,9 +573,11 @@ Public MustInherit Class Datos
 						' uncommitted changes made by other sessions.
 						mTransaccion = Conexion.BeginTransaction(Aislacion)
 						' Set only after BeginTransaction succeeds. If it fails, the
-						' methods above still open and close the connection themselves.
+						' connection is closed again, so the methods above still open
+						' and close it themselves.
 						mEnTransaccion = True
 				Catch ex As Exception
+						If EnTransaccion = False AndAlso Not Conexion.State = ConnectionState.Closed Then Conexion.Close()
 						Throw
 				End Try
 
