@@ -42,6 +42,8 @@ Public Class AhoraServicio
 
     Protected Overrides Sub OnStop()
         Try
+            If Not Funciones.IsBlank(_timerPlan) Then _timerPlan.Dispose()
+            If Not Funciones.IsBlank(_timerNoPlan) Then _timerNoPlan.Dispose()
             LogServicio.WriteEntry("Servicio detenido", EventLogEntryType.Information, LOG_FIN)
         Catch ex As Exception
             LogServicio.WriteEntry("Error deteniendo el servicio: " & ex.Message.ToString, EventLogEntryType.Error, LOG_ERROR)
@@ -73,7 +75,7 @@ Public Class AhoraServicio
         Catch ex As Exception
             Dim filename As String = "Log.txt"
             Dim aa As Boolean = File.Exists(filename)
-            Using writer As StreamWriter = New StreamWriter(File.Open(filename, FileMode.OpenOrCreate))
+            Using writer As StreamWriter = New StreamWriter(File.Open(filename, FileMode.Append))
                 writer.WriteLine(Date.Now & ex.Message)
             End Using
         End Try
@@ -91,6 +93,7 @@ Public Class AhoraServicio
             Dim workers(_threads) As Thread
             For i As Integer = 1 To _threads Step 1
                 workers(i) = New Thread(AddressOf Me.ServerThread)
+                workers(i).IsBackground = True
                 workers(i).Start()
             Next
         Catch ex As Exception
@@ -216,7 +219,7 @@ Public Class AhoraServicio
 
             _timerPlan = Nothing
 
-            _timerPlan = New System.Threading.Timer(TimerCallBack, Nothing, intDueTime, intDueTime)
+            _timerPlan = New System.Threading.Timer(TimerCallBack, Nothing, If(intDueTime < 1, Timeout.Infinite, intDueTime), intDueTime)
 
             If Not _timerPlan Is Nothing Then
                 If intDueTime < 1 Then
@@ -270,7 +273,7 @@ Public Class AhoraServicio
 
             _timerNoPlan = Nothing
 
-            _timerNoPlan = New System.Threading.Timer(TimerCallBack, Nothing, intDueTime, intDueTime)
+            _timerNoPlan = New System.Threading.Timer(TimerCallBack, Nothing, If(intDueTime < 1, Timeout.Infinite, intDueTime), intDueTime)
 
             If Not _timerNoPlan Is Nothing Then
                 If intDueTime < 1 Then
