@@ -1,10 +1,10 @@
 #!/usr/bin/env bash
-# Starts the service: MariaDB and the SQL Server stand-in with 003_Servicio/sql/Servicio.sql, then AhoraServicio
+# Starts the service: MariaDB and the SQL Server stand-in with Servicio/sql/Servicio.sql, then AhoraServicio
 # under mono-service in the foreground. Stop it with: kill "$(cat /tmp/ahora-servicio.lock)"
 set -euo pipefail
 cd "$(dirname "$0")/.."
 dotnet build Backend.slnx -nologo -v q
-bash scripts/servers.sh start 003_Servicio/sql/Servicio.sql "$@"
+bash scripts/servers.sh start Servicio/sql/Servicio.sql "$@"
 trap 'bash scripts/servers.sh stop' EXIT
 export MONO_EVENTLOG_TYPE=local:${EVENTLOG_DIR:-/tmp/ahora-eventlog}
-mono-service --no-daemon -l:/tmp/ahora-servicio.lock 002_AhoraServicio/src/bin/Debug/net48/AhoraServicio.exe
+mono-service --no-daemon -l:/tmp/ahora-servicio.lock AhoraServicio/bin/Debug/net48/AhoraServicio.exe
