@@ -1,4 +1,4 @@
-#Region "LibrerĂ­as"
+#Region "Librerías"
 Imports System.IO
 Imports System.Text
 Imports System.Security.Cryptography
