@@ -32,7 +32,6 @@ Public Class DatosSQLServer
 								Conex.Open()
 
 								Comm = New Data.SqlClient.SqlCommand(ProcedimientoAlmacenado, Conex)
-								Dim Cm As New Data.SqlClient.SqlCommandBuilder
 								'Indica que el comando es un stored procedure y no una sentencia SQL 
 								Comm.CommandType = CommandType.StoredProcedure
 								'Timeout de ejecución de 30 minutos
@@ -80,7 +79,6 @@ Public Class DatosSQLServer
 								Conex.Open()
 
 								Comm = New Data.SqlClient.SqlCommand(sSentencia, Conex)
-								Dim Cm As New Data.SqlClient.SqlCommandBuilder
 								'Timeout de ejecución de 30 minutos
 								Comm.CommandTimeout = 1800
 								Comm.CommandType = CommandType.Text
@@ -154,19 +152,19 @@ Public Class DatosSQLServer
 				Dim Excepciones As IList(Of String) = {"TRAZA", "CONFIGURACIÓN DE IDIOMA", "ADVERTENCIA:", "LA TRANSACCIÓN TERMINÓ EN EL DESENCADENADOR"}
 
 				For Each dreSQL As Data.SqlClient.SqlError In e.Errors
-						Dim Separadores As String()
-						Separadores = Nothing
+						Dim Lineas As String()
+						Lineas = Nothing
 						' A message is split on CRLF, or on CR alone, so each line can be
 						' filtered separately. A message without line breaks is checked as
 						' a whole.
 						If dreSQL.Message.Contains(Chr(13) & Chr(10)) Then
-								Separadores = dreSQL.Message.Split(New String() {Chr(13) & Chr(10)}, StringSplitOptions.None)
+								Lineas = dreSQL.Message.Split(New String() {Chr(13) & Chr(10)}, StringSplitOptions.None)
 						ElseIf dreSQL.Message.Contains(Chr(13)) Then
-								Separadores = dreSQL.Message.Split(New String() {Chr(13)}, StringSplitOptions.None)
+								Lineas = dreSQL.Message.Split(New String() {Chr(13)}, StringSplitOptions.None)
 						End If
 
-						If Not Separadores Is Nothing AndAlso Separadores.Count > 0 Then
-								For Each sLinea As String In Separadores
+						If Not Lineas Is Nothing AndAlso Lineas.Count > 0 Then
+								For Each sLinea As String In Lineas
 										' Each kept line after the first is preceded by a
 										' newline. For "A", "TRAZA x", "B", starting from an
 										' empty message, the result is A, a newline, then B.
