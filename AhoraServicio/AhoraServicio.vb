@@ -74,7 +74,6 @@ Public Class AhoraServicio
             LogServicio.Log = logName
         Catch ex As Exception
             Dim filename As String = "Log.txt"
-            Dim aa As Boolean = File.Exists(filename)
             Using writer As StreamWriter = New StreamWriter(File.Open(filename, FileMode.Append))
                 writer.WriteLine(Date.Now & ex.Message)
             End Using
@@ -103,20 +102,20 @@ Public Class AhoraServicio
 
     Private Sub ServerThread()
         Do
-            Dim Datos As New SqlClient.SqlConnectionStringBuilder(_Conexion)
+            Dim Cadena As New SqlClient.SqlConnectionStringBuilder(_Conexion)
             Dim PipeName As String
-            PipeName = "Ahora Servicio " & Datos.InitialCatalog.ToUpper
+            PipeName = "Ahora Servicio " & Cadena.InitialCatalog.ToUpper
 
             Dim ps As PipeSecurity = New PipeSecurity()
             Dim sid As System.Security.Principal.SecurityIdentifier = New System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.WorldSid, Nothing)
-            Dim psr As PipeAccessRule = New PipeAccessRule(sid, ((((((((PipeAccessRights.ReadData Or PipeAccessRights.WriteData) _
-                        Or PipeAccessRights.ReadAttributes) _
-                        Or PipeAccessRights.WriteAttributes) _
-                        Or PipeAccessRights.ReadExtendedAttributes) _
-                        Or PipeAccessRights.WriteExtendedAttributes) _
-                        Or PipeAccessRights.CreateNewInstance) _
-                        Or PipeAccessRights.ReadPermissions) _
-                        Or PipeAccessRights.Synchronize), _
+            Dim psr As PipeAccessRule = New PipeAccessRule(sid, PipeAccessRights.ReadData Or PipeAccessRights.WriteData _
+                        Or PipeAccessRights.ReadAttributes _
+                        Or PipeAccessRights.WriteAttributes _
+                        Or PipeAccessRights.ReadExtendedAttributes _
+                        Or PipeAccessRights.WriteExtendedAttributes _
+                        Or PipeAccessRights.CreateNewInstance _
+                        Or PipeAccessRights.ReadPermissions _
+                        Or PipeAccessRights.Synchronize, _
                     System.Security.AccessControl.AccessControlType.Allow)
             ps.AddAccessRule(psr)
 
@@ -223,13 +222,13 @@ Public Class AhoraServicio
 
             If Not _timerPlan Is Nothing Then
                 If intDueTime < 1 Then
-                    _timerPlan.Change(-1, -1)
+                    _timerPlan.Change(Timeout.Infinite, Timeout.Infinite)
                 End If
             End If
             System.GC.Collect()
         Catch ExceptionRuntime As Exception
             If Not Funciones.IsBlank(_timerPlan) Then
-                _timerPlan.Change(-1, -1)
+                _timerPlan.Change(Timeout.Infinite, Timeout.Infinite)
             End If
             LogServicio.WriteEntry("Error inicializando tareas planificadas: " & ExceptionRuntime.Message.ToString, EventLogEntryType.Error, LOG_ERROR)
         End Try
@@ -277,13 +276,13 @@ Public Class AhoraServicio
 
             If Not _timerNoPlan Is Nothing Then
                 If intDueTime < 1 Then
-                    _timerNoPlan.Change(-1, -1)
+                    _timerNoPlan.Change(Timeout.Infinite, Timeout.Infinite)
                 End If
             End If
             System.GC.Collect()
         Catch ExceptionRuntime As Exception
             If Not Funciones.IsBlank(_timerNoPlan) Then
-                _timerNoPlan.Change(-1, -1)
+                _timerNoPlan.Change(Timeout.Infinite, Timeout.Infinite)
             End If
             LogServicio.WriteEntry("Error inicializando tareas no planificadas: " & ExceptionRuntime.Message.ToString, EventLogEntryType.Error, LOG_ERROR)
         End Try
