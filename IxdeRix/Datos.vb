@@ -161,27 +161,27 @@ Public MustInherit Class Datos
 
 						' Comando derives parameters from the server, so index 0 is the
 						' return value and argument i goes to parameter i + 1.
-						Dim cmd As IDbDataAdapter = CrearDataAdapter(ProcedimientoAlmacenado, Argumentos)
-						cmd.Fill(dsDatos)
+						Dim Adaptador As IDbDataAdapter = CrearDataAdapter(ProcedimientoAlmacenado, Argumentos)
+						Adaptador.Fill(dsDatos)
 						'Recolecta los parámetros de salida buscando el procedimiento almacenado
 						Dim param As Object
 						' Output values reach the caller only when the caller passed an
 						' array. Arguments listed one by one are packed into a new array
 						' that the caller never sees.
-						For intparam As Integer = 0 To cmd.SelectCommand.Parameters.Count - 1
-								param = cmd.SelectCommand.Parameters(intparam)
+						For intparam As Integer = 0 To Adaptador.SelectCommand.Parameters.Count - 1
+								param = Adaptador.SelectCommand.Parameters(intparam)
 								' Parameter intparam maps back to the argument that
 								' CargarParametros put in it: Argumentos(intparam) on
 								' MySqlCommand, else Argumentos(intparam - 1), because
 								' parameter 0 is the return value and has ReturnValue
 								' direction, so it never matches.
-								Dim intArgumento As Integer = If(cmd.SelectCommand.GetType.Name = "MySqlCommand", intparam, intparam - 1)
+								Dim intArgumento As Integer = If(Adaptador.SelectCommand.GetType.Name = "MySqlCommand", intparam, intparam - 1)
 								If (param.Direction = ParameterDirection.Output Or param.Direction = ParameterDirection.InputOutput) AndAlso Argumentos.Length > intArgumento Then
 										Argumentos.SetValue(param.Value, intArgumento)
 								End If
 								param = Nothing
 						Next
-						cmd = Nothing
+						Adaptador = Nothing
 						Return dsDatos
 				Catch ex As Exception
 						' When the failure comes from assigning the connection to the
@@ -379,7 +379,7 @@ Public MustInherit Class Datos
 		Public Function TraerNuevaFila(ByVal NombreTabla As String) As DataRow
 				Try
 						'Usando NewRow obtengo la estructura de la tabla
-						Dim sSentenciaNewRow As String = New System.Text.StringBuilder("SELECT * FROM " & NombreTabla & " WHERE ID" & NombreTabla & "=0").ToString
+						Dim sSentenciaNewRow As String = "SELECT * FROM " & NombreTabla & " WHERE ID" & NombreTabla & "=0"
 						Return TraerDataTableAdHoc(sSentenciaNewRow).NewRow
 
 				Catch ex As Exception
