@@ -220,11 +220,6 @@ Public Class AhoraServicio
 
             _timerPlan = New System.Threading.Timer(TimerCallBack, Nothing, If(intDueTime < 1, Timeout.Infinite, intDueTime), intDueTime)
 
-            If Not _timerPlan Is Nothing Then
-                If intDueTime < 1 Then
-                    _timerPlan.Change(Timeout.Infinite, Timeout.Infinite)
-                End If
-            End If
             System.GC.Collect()
         Catch ExceptionRuntime As Exception
             If Not Funciones.IsBlank(_timerPlan) Then
@@ -274,11 +269,6 @@ Public Class AhoraServicio
 
             _timerNoPlan = New System.Threading.Timer(TimerCallBack, Nothing, If(intDueTime < 1, Timeout.Infinite, intDueTime), intDueTime)
 
-            If Not _timerNoPlan Is Nothing Then
-                If intDueTime < 1 Then
-                    _timerNoPlan.Change(Timeout.Infinite, Timeout.Infinite)
-                End If
-            End If
             System.GC.Collect()
         Catch ExceptionRuntime As Exception
             If Not Funciones.IsBlank(_timerNoPlan) Then
